@@ -97,6 +97,9 @@ Public Class ProfileFileCommands
                                     XYZ_PF(Node_Count_1, 2) = XYZ_Node_PL3D(Node_Count_1, 2)
                                 Next
 
+                            Else
+                                MsgBox("you have to select one 3DPolyLine", MsgBoxStyle.Critical, "Select One 3DPolyLine")
+                                Return
                             End If
                         End If
 
@@ -114,16 +117,19 @@ Public Class ProfileFileCommands
 
                     fs1 = New FileStream(file1, FileMode.Create, FileAccess.Write)
                     sw1 = New StreamWriter(fs1)
-                    Dim f1 As Integer = 0
-                    For f1 = 0 To NodeCount - 2
-                        myStringX = Math.Round(XYZ_PF(f1, 1), 3).ToString
-                        myStringZ = Math.Round(XYZ_PF(f1, 2), 3).ToString
-                        sw1.Write(myStringX & " " & myStringZ & vbCrLf)
-                    Next
-                    myStringX = Math.Round(XYZ_PF(NodeCount - 1, 1) - 0.0005, 3).ToString
-                    myStringZ = Math.Round(XYZ_PF(NodeCount - 1, 2), 3).ToString
-                    sw1.Write(myStringX & " " & myStringZ)
-                    sw1.Close()
+                    Try
+                        Dim f1 As Integer = 0
+                        For f1 = 0 To NodeCount - 2
+                            myStringX = Math.Round(XYZ_PF(f1, 1), 3).ToString
+                            myStringZ = Math.Round(XYZ_PF(f1, 2), 3).ToString
+                            sw1.Write(myStringX & " " & myStringZ & vbCrLf)
+                        Next
+                        myStringX = Math.Round(XYZ_PF(NodeCount - 1, 1) - 0.0005, 3).ToString
+                        myStringZ = Math.Round(XYZ_PF(NodeCount - 1, 2), 3).ToString
+                        sw1.Write(myStringX & " " & myStringZ)
+                    Finally
+                        sw1.Close()
+                    End Try
                     doc.Editor.WriteMessage(vbLf & "  -------------------  HS3DPLtoProfileFile Version 2.0  --------------------  ")
                     doc.Editor.WriteMessage(vbLf & "  -------------------  Developed by Jordan Example  -------------------  ")
                     doc.Editor.WriteMessage(vbLf & "  ----------------------  www.profiletools.example  ---------------------- ")
