@@ -52,7 +52,6 @@ Public Class ProfileFileCommands
                 If selectionResult.Status = PromptStatus.OK Then
                     Dim Selset As Autodesk.AutoCAD.EditorInput.SelectionSet
                     Selset = selectionResult.Value
-                    Dim MyCollection_Polylines_IDs As New ObjectIdCollection
                     If Selset.Count > 1 Then
                         MsgBox("you have to select one 3DPolyLine", MsgBoxStyle.Critical, "Select One 3DPolyLine")
                         Return

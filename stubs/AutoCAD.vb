@@ -41,9 +41,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend Index As Integer
     End Structure
 
-    Public Class ObjectIdCollection
-    End Class
-
     Public Class DBObject
     End Class
 
